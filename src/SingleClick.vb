@@ -102,18 +102,18 @@ Public Class SingleClick
         xmldoc.XmlResolver = Nothing
         Dim xmlElem As XmlElement
         Dim xmlnode1 As XmlNode
-        Dim sTempString As String
+        Dim sExecutablePath As String
 
         Try
             xmldoc.Load(SynCfgFile)
             xmlnode1 = xmldoc.SelectSingleNode("SynHubConfig/Application[@Name='RevitHelper']")
             xmlElem = CType(xmlnode1, XmlElement)
-            sTempString = xmlElem.GetAttribute("ExecutablePath")
+            sExecutablePath = xmlElem.GetAttribute("ExecutablePath")
 
             ' The expected path must be built exactly as in ModifyRevitApp. The comparison is
             ' case-sensitive. For release "2015" it ends in "Revit Interoperability
             ' 2015\RevitHelper\RevitHelperApplication.exe".
-            If sTempString = COMMON_PROGRAM_FILES & cmdInstDir Then
+            If sExecutablePath = COMMON_PROGRAM_FILES & cmdInstDir Then
                 LogCurTask("XML File Compared Successfully")
             Else
                 LogCurTask("XML File Compare Error")
